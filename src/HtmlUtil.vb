@@ -29,16 +29,16 @@ Public Class HtmlUtil
     Public Shared Function SetHtmlTextArea(ByRef mshtmlDoc As MSHTML.HTMLDocument, ByVal id As String, ByVal value As String) As Boolean
 
         If Not [String].IsNullOrEmpty(value) Then
-            Dim element As MSHTML.HTMLTextAreaElement = Nothing
+            Dim element As Object = Nothing
             Try
-                element = DirectCast(DirectCast(mshtmlDoc.getElementById(id), MSHTML.HTMLInputTextElement), MSHTML.HTMLTextAreaElement)
+                element = DirectCast(mshtmlDoc.getElementById(id), MSHTML.HTMLTextAreaElement)
             Catch ex As Exception
                 ' This fallback runs only when the direct lookup throws. It scans input elements
                 ' for a matching id.
                 Dim inputElements As MSHTML.IHTMLElementCollection = mshtmlDoc.getElementsByTagName("input")
                 For Each ele As MSHTML.HTMLInputElement In inputElements
                     If ele.id IsNot Nothing AndAlso ele.id = id Then
-                        element = DirectCast(ele, MSHTML.HTMLTextAreaElement)
+                        element = ele
                         Exit For
                     End If
                 Next
@@ -59,7 +59,7 @@ Public Class HtmlUtil
     Public Shared Function SetHtmlTextArea2(ByRef mshtmlDoc As MSHTML.HTMLDocument, ByVal id As String, ByVal value As String) As Boolean
 
         If Not [String].IsNullOrEmpty(value) Then
-            Dim element As MSHTML.HTMLTextAreaElement = Nothing
+            Dim element As MSHTML.HTMLInputElement = Nothing
 
             Dim inputElements As MSHTML.IHTMLElementCollection = mshtmlDoc.getElementsByTagName("input")
 
@@ -70,7 +70,7 @@ Public Class HtmlUtil
                 AndAlso ele.name = id _
                 AndAlso ele.type <> "hidden" Then
 
-                    element = DirectCast(ele, MSHTML.HTMLTextAreaElement)
+                    element = ele
                     element.scrollIntoView()
                     System.Windows.Forms.Application.DoEvents()
                     element.value = value
@@ -91,7 +91,7 @@ Public Class HtmlUtil
 
             ' Every textarea with this name is written. The result is True whether or not one was
             ' found.
-            For Each ele As MSHTML.HTMLInputElement In inputElements
+            For Each ele As MSHTML.HTMLTextAreaElement In inputElements
                 If ele.name IsNot Nothing _
                 AndAlso ele.name = id Then
 
