@@ -13,7 +13,7 @@ Public Class HtmlUtilTests
 <input type='submit' value=' Send '><button> OK </button><div><div>Go</div></div><a href='#'>Next</a></form>")
 
     Private Function Values(name As String) As String
-        Return String.Join(",", page.getElementsByName(name).Cast(Of MSHTML.HTMLInputElement).Select(Function(e) e.value))
+        Return String.Join(",", page.getElementsByName(name).Cast(Of Object).Select(Function(e) e.value))
     End Function
 
     Private Function Actions(Optional action As String = Nothing) As String()
@@ -30,6 +30,8 @@ Public Class HtmlUtilTests
     <Fact> Sub SetHtmlTextArea_FillsTheTextareaWithThatId()
         Assert.True(HtmlUtil.SetHtmlTextArea(page, "excerpt", "a <b> & c"))
         Assert.Equal("a <b> & c", Values("excerpt"))
+        Assert.True(HtmlUtil.SetHtmlTextArea(page, "title", "x"))
+        Assert.Equal("x", Values("title"))
     End Sub
 
     <Fact> Sub SetHtmlTextArea2_FillsEveryInputWithThatNameButHiddenOnes()

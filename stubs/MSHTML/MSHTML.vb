@@ -29,6 +29,7 @@ End Interface
 
 Public Interface HTMLTextAreaElement
     Inherits IHTMLElement
+    ReadOnly Property name As String
     Property value As String
 End Interface
 
@@ -105,7 +106,7 @@ Public Class HTMLDocument
     Private Function Find(match As Func(Of HtmlNode, Boolean)) As HTMLElementCollection
         Return New HTMLElementCollection(From n In page.DocumentNode.Descendants()
                                          Where n.NodeType = HtmlNodeType.Element AndAlso match(n)
-                                         Select New HTMLElement(Me, n))
+                                         Select HTMLElement.Create(Me, n))
     End Function
 End Class
 
@@ -118,19 +119,32 @@ Friend Class HTMLElementCollection
     End Sub
 End Class
 
-''' <summary>One element of the page, in whichever of MSHTML's element types the caller casts it to.</summary>
+''' <summary>One element of the page. As in MSHTML, its tag decides which element types it can be cast to.</summary>
 Public Class HTMLElement
-    Implements HTMLInputElement, HTMLInputTextElement, HTMLTextAreaElement, HTMLOptionButtonElement,
-               HTMLSelectElement, HTMLOptionElement, HTMLImg, HTMLButtonElement, HTMLDivElement,
-               HTMLAnchorElement, HTMLFormElement
+    Implements IHTMLElement
 
-    Private ReadOnly document As HTMLDocument
-    Private ReadOnly node As HtmlNode
+    Protected document As HTMLDocument
+    Protected node As HtmlNode
 
-    Friend Sub New(document As HTMLDocument, node As HtmlNode)
-        Me.document = document
-        Me.node = node
-    End Sub
+    ''' <summary>The element for a node, of the class that MSHTML gives its tag.</summary>
+    Friend Shared Function Create(document As HTMLDocument, node As HtmlNode) As HTMLElement
+        Dim element As HTMLElement
+        Select Case node.Name
+            Case "input" : element = New HTMLInputElementClass()
+            Case "textarea" : element = New HTMLTextAreaElementClass()
+            Case "select" : element = New HTMLSelectElementClass()
+            Case "option" : element = New HTMLOptionElementClass()
+            Case "img" : element = New HTMLImgClass()
+            Case "button" : element = New HTMLButtonElementClass()
+            Case "div" : element = New HTMLDivElementClass()
+            Case "a" : element = New HTMLAnchorElementClass()
+            Case "form" : element = New HTMLFormElementClass()
+            Case Else : element = New HTMLElement()
+        End Select
+        element.document = document
+        element.node = node
+        Return element
+    End Function
 
     ''' <summary>The element's path in the page, e.g. /html[1]/body[1]/form[1].</summary>
     Public Overrides Function ToString() As String
@@ -141,7 +155,7 @@ Public Class HTMLElement
         Return If(node.Attributes.Contains(name), HtmlEntity.DeEntitize(node.GetAttributeValue(name, "")), Nothing)
     End Function
 
-    Private Sub SetFlag(name As String, present As Boolean)
+    Protected Sub SetFlag(name As String, present As Boolean)
         If present Then
             node.SetAttributeValue(name, name)
         Else
@@ -152,18 +166,6 @@ Public Class HTMLElement
     Public ReadOnly Property id As String Implements IHTMLElement.id
         Get
             Return node.Id
-        End Get
-    End Property
-
-    Public ReadOnly Property name As String Implements HTMLInputElement.name
-        Get
-            Return getAttribute("name")
-        End Get
-    End Property
-
-    Public ReadOnly Property type As String Implements HTMLInputElement.type
-        Get
-            Return node.GetAttributeValue("type", "text").ToLowerInvariant()
         End Get
     End Property
 
@@ -179,18 +181,38 @@ Public Class HTMLElement
         End Get
     End Property
 
-    ''' <summary>The value attribute, or the text of a textarea.</summary>
-    Public Property value As String Implements HTMLInputElement.value, HTMLInputTextElement.value,
-                                              HTMLTextAreaElement.value, HTMLOptionButtonElement.value
+    Public Sub scrollIntoView() Implements IHTMLElement.scrollIntoView
+        document.actions.Add(("scrollIntoView", Me))
+    End Sub
+
+    Public Sub click() Implements IHTMLElement.click
+        document.actions.Add(("click", Me))
+    End Sub
+End Class
+
+''' <summary>Any input, whatever its type.</summary>
+Public Class HTMLInputElementClass
+    Inherits HTMLElement
+    Implements HTMLInputElement, HTMLInputTextElement, HTMLOptionButtonElement
+
+    Public ReadOnly Property name As String Implements HTMLInputElement.name
         Get
-            Return If(node.Name = "textarea", innerText, If(getAttribute("value"), ""))
+            Return getAttribute("name")
+        End Get
+    End Property
+
+    Public ReadOnly Property type As String Implements HTMLInputElement.type
+        Get
+            Return node.GetAttributeValue("type", "text").ToLowerInvariant()
+        End Get
+    End Property
+
+    Public Property value As String Implements HTMLInputElement.value, HTMLInputTextElement.value, HTMLOptionButtonElement.value
+        Get
+            Return If(getAttribute("value"), "")
         End Get
         Set(value As String)
-            If node.Name = "textarea" Then
-                node.InnerHtml = Net.WebUtility.HtmlEncode(value)
-            Else
-                node.SetAttributeValue("value", value)
-            End If
+            node.SetAttributeValue("value", value)
         End Set
     End Property
 
@@ -202,6 +224,50 @@ Public Class HTMLElement
             SetFlag("checked", value)
         End Set
     End Property
+End Class
+
+Public Class HTMLTextAreaElementClass
+    Inherits HTMLElement
+    Implements HTMLTextAreaElement
+
+    Public ReadOnly Property name As String Implements HTMLTextAreaElement.name
+        Get
+            Return getAttribute("name")
+        End Get
+    End Property
+
+    ''' <summary>The textarea's text.</summary>
+    Public Property value As String Implements HTMLTextAreaElement.value
+        Get
+            Return innerText
+        End Get
+        Set(value As String)
+            node.InnerHtml = Net.WebUtility.HtmlEncode(value)
+        End Set
+    End Property
+End Class
+
+Public Class HTMLSelectElementClass
+    Inherits HTMLElement
+    Implements HTMLSelectElement
+
+    ''' <summary>The select's options, indexed and enumerated as MSHTML's collection is.</summary>
+    Public ReadOnly Property options As Object Implements HTMLSelectElement.options
+        Get
+            Return node.Descendants("option").Select(Function(n) Create(document, n)).ToList()
+        End Get
+    End Property
+
+    Public ReadOnly Property selectedIndex As Integer Implements HTMLSelectElement.selectedIndex
+        Get
+            Return Math.Max(0, node.Descendants("option").ToList().FindIndex(Function(n) n.Attributes.Contains("selected")))
+        End Get
+    End Property
+End Class
+
+Public Class HTMLOptionElementClass
+    Inherits HTMLElement
+    Implements HTMLOptionElement
 
     ''' <summary>Selecting an option leaves it the only selected one of its select.</summary>
     Public Property selected As Boolean Implements HTMLOptionElement.selected
@@ -217,25 +283,37 @@ Public Class HTMLElement
             SetFlag("selected", value)
         End Set
     End Property
+End Class
 
-    ''' <summary>The select's options, indexed and enumerated as MSHTML's collection is.</summary>
-    Public ReadOnly Property options As Object Implements HTMLSelectElement.options
-        Get
-            Return node.Descendants("option").Select(Function(n) New HTMLElement(document, n)).ToList()
-        End Get
-    End Property
-
-    Public ReadOnly Property selectedIndex As Integer Implements HTMLSelectElement.selectedIndex
-        Get
-            Return Math.Max(0, node.Descendants("option").ToList().FindIndex(Function(n) n.Attributes.Contains("selected")))
-        End Get
-    End Property
+Public Class HTMLImgClass
+    Inherits HTMLElement
+    Implements HTMLImg
 
     Public ReadOnly Property src As String Implements HTMLImg.src
         Get
             Return getAttribute("src")
         End Get
     End Property
+End Class
+
+Public Class HTMLButtonElementClass
+    Inherits HTMLElement
+    Implements HTMLButtonElement
+End Class
+
+Public Class HTMLDivElementClass
+    Inherits HTMLElement
+    Implements HTMLDivElement
+End Class
+
+Public Class HTMLAnchorElementClass
+    Inherits HTMLElement
+    Implements HTMLAnchorElement
+End Class
+
+Public Class HTMLFormElementClass
+    Inherits HTMLElement
+    Implements HTMLFormElement
 
     Public Property target As String Implements HTMLFormElement.target
         Get
@@ -245,14 +323,6 @@ Public Class HTMLElement
             node.SetAttributeValue("target", value)
         End Set
     End Property
-
-    Public Sub scrollIntoView() Implements IHTMLElement.scrollIntoView
-        document.actions.Add(("scrollIntoView", Me))
-    End Sub
-
-    Public Sub click() Implements IHTMLElement.click
-        document.actions.Add(("click", Me))
-    End Sub
 
     Public Sub submit() Implements HTMLFormElement.submit
         document.actions.Add(("submit", Me))
