@@ -59,8 +59,6 @@ Public Class HtmlUtil
     Public Shared Function SetHtmlTextArea2(ByRef mshtmlDoc As MSHTML.HTMLDocument, ByVal id As String, ByVal value As String) As Boolean
 
         If Not [String].IsNullOrEmpty(value) Then
-            Dim element As MSHTML.HTMLInputElement = Nothing
-
             Dim inputElements As MSHTML.IHTMLElementCollection = mshtmlDoc.getElementsByTagName("input")
 
             ' Every matching input gets the value, with no early exit. The function returns True
@@ -70,10 +68,9 @@ Public Class HtmlUtil
                 AndAlso ele.name = id _
                 AndAlso ele.type <> "hidden" Then
 
-                    element = ele
-                    element.scrollIntoView()
+                    ele.scrollIntoView()
                     System.Windows.Forms.Application.DoEvents()
-                    element.value = value
+                    ele.value = value
                 End If
             Next
 
@@ -85,8 +82,6 @@ Public Class HtmlUtil
     Public Shared Function SetHtmlTextArea3(ByRef mshtmlDoc As MSHTML.HTMLDocument, ByVal id As String, ByVal value As String) As Boolean
 
         If Not [String].IsNullOrEmpty(value) Then
-            Dim element As MSHTML.HTMLTextAreaElement = Nothing
-
             Dim inputElements As MSHTML.IHTMLElementCollection = mshtmlDoc.getElementsByTagName("textarea")
 
             ' Every textarea with this name is written. The result is True whether or not one was
@@ -95,10 +90,9 @@ Public Class HtmlUtil
                 If ele.name IsNot Nothing _
                 AndAlso ele.name = id Then
 
-                    element = DirectCast(ele, MSHTML.HTMLTextAreaElement)
-                    element.scrollIntoView()
+                    ele.scrollIntoView()
                     System.Windows.Forms.Application.DoEvents()
-                    element.value = value
+                    ele.value = value
                 End If
             Next
 
@@ -139,7 +133,6 @@ Public Class HtmlUtil
 
     Public Shared Function GetSelectValue(ByRef mshtmlDoc As MSHTML.HTMLDocument, ByVal id As String) As String
         Dim elements As MSHTML.IHTMLElementCollection = mshtmlDoc.getElementsByName(id)
-        Dim element As MSHTML.HTMLOptionElement = Nothing
 
         For Each ele As MSHTML.IHTMLElement In elements
             Try
@@ -147,7 +140,7 @@ Public Class HtmlUtil
                 ' Returns the markup of the selected option of the first named element that is a
                 ' select box. Elements that fail the cast or the read are skipped, and Nothing is
                 ' returned when none succeeds.
-                Return CType(selectBox.options(selectBox.selectedIndex), Object).innerHTML
+                Return selectBox.options(selectBox.selectedIndex).innerHTML
             Catch ex As Exception
 
             End Try
@@ -157,7 +150,6 @@ Public Class HtmlUtil
 
     Public Shared Function SetSelectOption(ByRef mshtmlDoc As MSHTML.HTMLDocument, ByVal id As String, ByVal value As String) As Boolean
         Dim elements As MSHTML.IHTMLElementCollection = mshtmlDoc.getElementsByName(id)
-        Dim element As MSHTML.HTMLOptionElement = Nothing
 
         For Each ele As MSHTML.IHTMLElement In elements
             Try
@@ -168,10 +160,9 @@ Public Class HtmlUtil
                     ' argument is trimmed. A null argument throws here, the Catch swallows it, and
                     ' the function returns False.
                     If innerText = value.Trim() Then
-                        element = op
-                        element.scrollIntoView()
+                        op.scrollIntoView()
                         System.Windows.Forms.Application.DoEvents()
-                        element.selected = True
+                        op.selected = True
                         ' A second message pump lets the selection change settle before returning.
                         System.Windows.Forms.Application.DoEvents()
                         Return True
@@ -185,8 +176,7 @@ Public Class HtmlUtil
     End Function
 
     Public Shared Sub ImgScrollIntoView(ByVal mshtmlDoc As MSHTML.HTMLDocument, ByVal imgSrc As String)
-        Dim imgElements As MSHTML.IHTMLElementCollection = Nothing
-        imgElements = mshtmlDoc.getElementsByTagName("img")
+        Dim imgElements As MSHTML.IHTMLElementCollection = mshtmlDoc.getElementsByTagName("img")
         Dim img As MSHTML.HTMLImg = Nothing
         For Each ele As Object In imgElements
             System.Windows.Forms.Application.DoEvents()
@@ -299,8 +289,7 @@ Public Class HtmlUtil
     End Function
 
     Public Shared Function FormSubmit(ByVal mshtmlDoc As MSHTML.HTMLDocument, ByVal id As String) As Boolean
-        Dim element As MSHTML.HTMLFormElement = Nothing
-        element = DirectCast(mshtmlDoc.getElementById(id), MSHTML.HTMLFormElement)
+        Dim element As MSHTML.HTMLFormElement = DirectCast(mshtmlDoc.getElementById(id), MSHTML.HTMLFormElement)
 
         If element Is Nothing Then
             Return False
