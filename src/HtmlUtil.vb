@@ -8,11 +8,11 @@ Imports System.Linq
 ''' </summary>
 Public Class HtmlUtil
 
-    Public Shared Function SetHtmlInputText(ByRef mshtmlDoc As MSHTML.HTMLDocument, ByVal [id] As String _
+    Public Shared Function SetHtmlInputText(ByRef mshtmlDoc As MSHTML.HTMLDocument, ByVal id As String _
                                           , ByVal value As String) As Boolean
         ' With nothing to write, the lookup is skipped, so a missing element is not reported.
         If Not [String].IsNullOrEmpty(value) Then
-            Dim element As MSHTML.HTMLInputTextElement = DirectCast(mshtmlDoc.getElementById([id]), MSHTML.HTMLInputTextElement)
+            Dim element As MSHTML.HTMLInputTextElement = DirectCast(mshtmlDoc.getElementById(id), MSHTML.HTMLInputTextElement)
             If element Is Nothing Then
                 Return False
             End If
@@ -82,11 +82,11 @@ Public Class HtmlUtil
     Public Shared Function SetHtmlTextArea3(ByRef mshtmlDoc As MSHTML.HTMLDocument, ByVal id As String, ByVal value As String) As Boolean
 
         If Not [String].IsNullOrEmpty(value) Then
-            Dim inputElements As MSHTML.IHTMLElementCollection = mshtmlDoc.getElementsByTagName("textarea")
+            Dim textAreaElements As MSHTML.IHTMLElementCollection = mshtmlDoc.getElementsByTagName("textarea")
 
             ' Every textarea with this name is written. The result is True whether or not one was
             ' found.
-            For Each ele As MSHTML.HTMLTextAreaElement In inputElements
+            For Each ele As MSHTML.HTMLTextAreaElement In textAreaElements
                 If ele.name IsNot Nothing _
                 AndAlso ele.name = id Then
 
@@ -201,11 +201,11 @@ Public Class HtmlUtil
         strValue = strValue.Trim()
 
         For Each element As MSHTML.HTMLInputElement In elements
-            Dim innerText As String = element.value
+            Dim value As String = element.value
             ' An input is matched by its value attribute, which is the caption of a button-type
             ' input. Both sides are trimmed, blank values are skipped, and only the first match is
             ' clicked.
-            If Not [String].IsNullOrWhiteSpace(innerText) AndAlso innerText.Trim() = strValue Then
+            If Not [String].IsNullOrWhiteSpace(value) AndAlso value.Trim() = strValue Then
                 element.scrollIntoView()
                 System.Windows.Forms.Application.DoEvents()
                 element.click()
